@@ -40,7 +40,6 @@ Public Class MSCommClass
             Return line IsNot Nothing
         End Get
         Set(value As Boolean)
-            If value = PortOpen Then Return
             If value Then
                 Dim name As String = "COM" & CommPort
                 ' "19200,N,8,1": baud rate, parity, data bits, stop bits; reads return after
