@@ -39,9 +39,11 @@ Module Ui
     ' Clicks the button and returns the text of the message box that it shows, closing the box.
     Function ClickForMessage(ByVal form As Form, ByVal name As String, ByVal path As String) As String
         Dim message As String = Nothing
-        WhenOpen(Function(box) TypeOf box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(box) Is String,
+        ' Mono's message box keeps its text in this field.
+        Dim text As Func(Of Form, String) = Function(box) TryCast(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)?.GetValue(box), String)
+        WhenOpen(Function(box) text(box) IsNot Nothing,
                  Sub(box)
-                     message = CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box))
+                     message = text(box)
                      box.Close()
                  End Sub)
         ClickWithFile(form, name, path)

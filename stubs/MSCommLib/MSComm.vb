@@ -2,7 +2,6 @@
 ' COM to live in here. It offers only the members that MainForm uses and does the real work on
 ' the line named "COM" & CommPort in the working folder (under Linux a link to a serial device or
 ' a pseudo-terminal), read and written as a file and set up with stty.
-Imports System.Collections.Generic
 Imports System.IO
 Imports System.Text
 Imports System.Threading
