@@ -204,9 +204,9 @@ Public Class MainForm
             MSComm1.PortOpen = False
             connected = False
         End If
-        ' While imageshow is True, the smoothing and scale handlers redraw the stored frame.
-        ' Connect clears it, so they stay idle during live data.
-        imageshow = True
+        ' While imageshow is True, the smoothing and scale handlers redraw the stored frame, once
+        ' there is one. Connect clears it, so they stay idle during live data.
+        imageshow = AktRohWerte IsNot Nothing
     End Sub
 
     Private Sub C_Modus_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles C_Modus.SelectedIndexChanged
@@ -301,6 +301,8 @@ Public Class MainForm
     Private Sub B_Save_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles B_Save.Click
         Dim filename As String = ""
         Dim i As Integer
+        'ohne Daten nichts zu speichern
+        If AktRohWerte Is Nothing Then Exit Sub
         'Dialog aufmachen, Save initialisieren
         With SaveFileDialog
             .Filter = "Messzangen-Files (*.kmz)|*.kmz"

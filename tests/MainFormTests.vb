@@ -92,6 +92,9 @@ Public Class MainFormTests
         Dim form As MainForm = Start()
         Dim source As String = Kmz(0.25, -1, 2, 4, 6, 8)
         Dim saved As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".kmz")
+        ' Right after the start there is nothing to save.
+        ClickWithFile(form, "B_Save", saved)
+        Assert.False(File.Exists(saved))
         ClickWithFile(form, "B_Load", source)
         ClickWithFile(form, "B_Save", saved)
         Assert.Equal(File.ReadAllText(source), File.ReadAllText(saved))
@@ -129,6 +132,12 @@ Public Class MainFormTests
     Public Sub SmoothingAndScaleRedrawTheFrame()
         Dim form As MainForm = Start()
         Dim height As Integer = Ctl(Of PictureBox)(form, "P_I").Height - 12
+        ' A replay stopped before its first frame leaves nothing to redraw.
+        Ctl(Of ComboBox)(form, "C_COMPorts").SelectedIndex = 0
+        ClickWithFile(form, "B_Connect", Kmz(1, 0, 5))
+        Click(form, "B_Connect")
+        Ctl(Of TrackBar)(form, "S_Glaettung").Value = 1
+        Ctl(Of TrackBar)(form, "S_Glaettung").Value = 0
         ClickWithFile(form, "B_Load", Kmz(1, -2, 10, 12, 14, 20, 30))
         Assert.Equal("15,20", Ctl(Of Label)(form, "L_I").Text)
         ' The fixed scale spans ADC 0..1023: -2 A .. 1021 A.

@@ -28,12 +28,14 @@ Module Ui
     ' Clicks the button, then fills the file dialog that it opens with path and accepts it.
     Sub ClickWithFile(ByVal form As Form, ByVal name As String, ByVal path As String)
         Dim nameBox As Func(Of Form, ComboBox) = Function(dialog) dialog.Controls.OfType(Of ComboBox)().FirstOrDefault(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown)
-        WhenOpen(Function(dialog) nameBox(dialog) IsNot Nothing,
-                 Sub(dialog)
-                     nameBox(dialog).Text = path
-                     CType(dialog.AcceptButton, Button).PerformClick()
-                 End Sub)
+        Dim poll As Timer = WhenOpen(Function(dialog) nameBox(dialog) IsNot Nothing,
+                                     Sub(dialog)
+                                         nameBox(dialog).Text = path
+                                         CType(dialog.AcceptButton, Button).PerformClick()
+                                     End Sub)
         Click(form, name)
+        ' A dialog that the click did not open is not waited for by later clicks.
+        poll.Dispose()
     End Sub
 
     ' Clicks the button and returns the text of the message box that it shows, closing the box.
@@ -50,7 +52,7 @@ Module Ui
         Return message
     End Function
 
-    Private Sub WhenOpen(ByVal fits As Func(Of Form, Boolean), ByVal answer As Action(Of Form))
+    Private Function WhenOpen(ByVal fits As Func(Of Form, Boolean), ByVal answer As Action(Of Form)) As Timer
         Dim poll As New Timer With {.Interval = 50}
         AddHandler poll.Tick, Sub()
                                   Dim open As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso TypeOf f IsNot MainForm AndAlso fits(f))
@@ -59,7 +61,8 @@ Module Ui
                                   answer(open)
                               End Sub
         poll.Start()
-    End Sub
+        Return poll
+    End Function
 
     ' Lets the form's events run until done holds, for at most five seconds.
     Function RunUntil(ByVal done As Func(Of Boolean)) As Boolean
