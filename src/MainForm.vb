@@ -635,9 +635,12 @@ Public Class MainForm
 
             Finally
                 If g IsNot Nothing Then g.Dispose()
+                modcolor.Dispose()
 
             End Try
+            Dim oldimg As Image = P_I.Image
             P_I.Image = img
+            If oldimg IsNot Nothing Then oldimg.Dispose()
     End Sub
 
     ''' <summary>
@@ -654,6 +657,7 @@ Public Class MainForm
         Dim modcolor As Pen = New Pen(Color.GreenYellow, 1)
         Dim i As Integer
         'grundbild füllen
+        img.Dispose()
         img = CType(P_I.Image, Bitmap)
         Dim g As Graphics = Graphics.FromImage(img)
         Try
@@ -672,6 +676,7 @@ Public Class MainForm
             Next
         Finally
             If g IsNot Nothing Then g.Dispose()
+            modcolor.Dispose()
         End Try
         P_I.Image = img
     End Sub
