@@ -649,7 +649,6 @@ Public Class MainForm
     ''' </summary>
     Private Sub Display_AddCurve(ByRef YVal As Double())
         Dim img As Bitmap
-        img = New Bitmap(P_I.Width, P_I.Height)
         Dim XPos As Integer
         Dim YPos As Integer
         Dim XOld As Integer
@@ -657,7 +656,6 @@ Public Class MainForm
         Dim modcolor As Pen = New Pen(Color.GreenYellow, 1)
         Dim i As Integer
         'grundbild füllen
-        img.Dispose()
         img = CType(P_I.Image, Bitmap)
         Dim g As Graphics = Graphics.FromImage(img)
         Try
