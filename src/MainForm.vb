@@ -245,8 +245,6 @@ Public Class MainForm
         Dim filename As String = ""
         Dim i As Integer
         Dim msg As String
-        Dim myString(8) As Char
-        Dim enc As Encoding = Encoding.Default
         'Dialog aufmachen
         With OpenFileDialog
             'Ladedialog initialisieren
@@ -286,7 +284,7 @@ Public Class MainForm
                 Loop
                 strw.Close()
                 'Display erzeugen und Daten anzeigen
-                Display_StandardMake(AktRohWerte, CDbl(AktRohWerte.Length * SampleRate / 1000))
+                Display_StandardMake(AktRohWerte, AktRohWerte.Length * SampleRate / 1000)
                 imageshow = True
                 'HouseKeeping
             Catch
@@ -394,7 +392,6 @@ Public Class MainForm
             Case comEvReceive
                 'Data received; RThreshold # of chars in buffer.
                 MM_Input = MSComm1.Input
-                ReDim bstream(Len(MM_Input))
                 bstream = enc.GetBytes(MM_Input)
                 ' Input holds one window plus one spare byte. For 2n+1 bytes this gives n samples,
                 ' e.g. 161 bytes → 80. The spare byte lets decoding start at offset 1.
@@ -738,13 +735,13 @@ Public Class MainForm
 
     Private Sub R_ScAuto_CheckedChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles R_ScAuto.CheckedChanged
         If imageshow Then
-            Display_StandardMake(AktRohWerte, CDbl(AktRohWerte.Length * SampleRate / 1000))
+            Display_StandardMake(AktRohWerte, AktRohWerte.Length * SampleRate / 1000)
         End If
     End Sub
 
     Private Sub S_Glaettung_ValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles S_Glaettung.ValueChanged
         If imageshow Then
-            Display_StandardMake(AktRohWerte, CDbl(AktRohWerte.Length * SampleRate / 1000))
+            Display_StandardMake(AktRohWerte, AktRohWerte.Length * SampleRate / 1000)
         End If
     End Sub
 
