@@ -380,7 +380,7 @@ Public Class MainForm
         Dim enc As Encoding = Encoding.Default
         Dim rohint1 As Byte
         Dim rohint2 As Byte
-        Dim rohcore As Integer
+        Dim rohstart As Integer
         Select Case MSComm1.CommEvent
             ' Error from serial device
             Case comEventOverrun
@@ -398,10 +398,10 @@ Public Class MainForm
                 ReDim AktRohWerte((bstream.Length - 1) / 2 - 1)
                 ' The first byte of a pair has bit 7 set and the second has it clear. If the frame
                 ' opens with a second byte, that byte is skipped.
-                If bstream(0) >= 128 Then rohcore = 0 Else rohcore = 1
+                If bstream(0) >= 128 Then rohstart = 0 Else rohstart = 1
                 For i As Integer = 0 To AktRohWerte.Length - 1
-                    rohint1 = bstream(2 * i + rohcore)
-                    rohint2 = bstream(2 * i + rohcore + 1)
+                    rohint1 = bstream(2 * i + rohstart)
+                    rohint2 = bstream(2 * i + rohstart + 1)
                     ' A pair without this marker pattern is stored as 255 * 256 + 255 = 65535.
                     If rohint1 < 128 Or rohint2 >= 128 Then 'Bereichsfehler erkannt
                         rohint1 = 255
@@ -532,7 +532,7 @@ Public Class MainForm
         Dim i As Integer
         Dim val As Double
         Dim dal As Double
-        Dim dummy As Double
+        Dim maxStep As Double
         Dim pos As Integer
         Dim optSKY As Double 'Y val
         Dim optSKX As Double 'X val
@@ -553,20 +553,20 @@ Public Class MainForm
         Ynull = PixProYVal * Ymax + RANDO
         '
         val = SKYABSTMIN / PixProYVal
-        dummy = val * 2
+        maxStep = val * 2
         optSKY = 10 ^ Math.Ceiling(Math.Log10(val))
-        If optSKY > dummy Then optSKY = optSKY / 2
-        If optSKY > dummy Then optSKY = optSKY / 2.5
+        If optSKY > maxStep Then optSKY = optSKY / 2
+        If optSKY > maxStep Then optSKY = optSKY / 2.5
         '
         If Xmax = Xmin Then dal = 1 Else dal = Xmax - Xmin
         PixProXVal = (P_I.Width - RANDR - RANDL) / dal
         Xnull = PixProXVal * Xmin + RANDL
         '
         val = SKXABSTMIN / PixProXVal
-        dummy = val * 2
+        maxStep = val * 2
         optSKX = 10 ^ Math.Ceiling(Math.Log10(val))
-        If optSKX > dummy Then optSKX = optSKX / 2
-        If optSKX > dummy Then optSKX = optSKX / 2.5
+        If optSKX > maxStep Then optSKX = optSKX / 2
+        If optSKX > maxStep Then optSKX = optSKX / 2.5
 '
             Dim g As Graphics = Graphics.FromImage(img)
             Try
