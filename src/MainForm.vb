@@ -577,10 +577,10 @@ Public Class MainForm
                 pos = Ynull - val * PixProYVal
                 i = 0
                 ' full is True on every call here; False draws short ticks instead of grid lines.
-                If Not full Then g.DrawLine(modcolor, 1, 0, 1, P_I.Height)
-                Do While pos <= P_I.Height - 6
+                If Not full Then g.DrawLine(modcolor, RANDL, 0, RANDL, P_I.Height)
+                Do While pos <= P_I.Height - RANDU
                     If Not full Then
-                        g.DrawLine(modcolor, 0, pos, 1, pos)
+                        g.DrawLine(modcolor, 0, pos, RANDL, pos)
                     Else
                         g.DrawLine(modcolor, 0, pos, P_I.Width, pos)
                     End If
@@ -603,12 +603,12 @@ Public Class MainForm
                 Loop
                 'Y-Achse
                 val = Math.Floor(Xmin / optSKY) * optSKY
-                pos = CInt(val * PixProXVal) + 1
+                pos = CInt(val * PixProXVal) + RANDL
                 i = 0
-                If Not full Then g.DrawLine(modcolor, 0, P_I.Height - 6, P_I.Width, P_I.Height - 6)
-                Do While pos <= P_I.Width - 1
+                If Not full Then g.DrawLine(modcolor, 0, P_I.Height - RANDU, P_I.Width, P_I.Height - RANDU)
+                Do While pos <= P_I.Width - RANDR
                     If Not full Then
-                        g.DrawLine(modcolor, pos, P_I.Height, pos, P_I.Height - 6)
+                        g.DrawLine(modcolor, pos, P_I.Height, pos, P_I.Height - RANDU)
                     Else
                         g.DrawLine(modcolor, pos, P_I.Height, pos, 0)
                     End If
@@ -627,7 +627,7 @@ Public Class MainForm
                     'weiter
                     i = i + 1
                     val += optSKX
-                    pos = CInt(val * PixProXVal) + 1
+                    pos = CInt(val * PixProXVal) + RANDL
                 Loop
 
             Finally
@@ -658,12 +658,12 @@ Public Class MainForm
         Try
             g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
             '
-            XOld = 1
+            XOld = RANDL
             YOld = Ynull - YVal(0) * PixProYVal
             For i = 1 To YVal.Length - 1
                 ' Sample i maps to i/n of the usable width plus the left margin, e.g. n = 80, 634
                 ' px: i = 40 → x = 318.
-                XPos = CInt(Math.Round(i / YVal.Length * (P_I.Width - RANDL - RANDR), 0)) + 1
+                XPos = CInt(Math.Round(i / YVal.Length * (P_I.Width - RANDL - RANDR), 0)) + RANDL
                 YPos = Ynull - YVal(i) * PixProYVal
                 g.DrawLine(modcolor, XOld, YOld, XPos, YPos)
                 XOld = XPos
